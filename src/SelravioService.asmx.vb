@@ -296,9 +296,9 @@ Module SelravioHelper
         If IO.File.Exists(FilePathToRead) Then
             Try
                 Dim oBinaryReader As System.IO.FileStream = IO.File.OpenRead(FilePathToRead)
-                ' The bound given is the upper index, so the array has Length + 1 elements: a
-                ' 3-byte file yields 4 bytes, the last left at zero.
-                Dim buffer As Byte() = New Byte(CInt(oBinaryReader.Length)) {}
+                ' The bound given is the upper index, so Length - 1 gives exactly Length elements:
+                ' a 3-byte file yields 3 bytes, and an empty file an empty array.
+                Dim buffer As Byte() = New Byte(CInt(oBinaryReader.Length) - 1) {}
                 ' Reads one byte at a time until ReadByte reports end of stream with -1.
                 While (nextByte <> -1)
                     nextByte = oBinaryReader.ReadByte()

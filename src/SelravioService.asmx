@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="SelravioService.asmx.vb" Class="CyleRen.SelravioService" %>
