@@ -75,8 +75,9 @@ Public Class SelravioService
                 X.LoadPDFDocument(strPDFFile, OnlineCheck, OfflineCheck, OSCP)
                 DocumentInfo.SignatureCount = X.CertificateCounter
                 DocumentInfo.CertificatesHEX = X.PDFDocumentSignatures
-                ' On success the method returns here, so the unload below runs only on the failure
-                ' path.
+                ' On success the validator is unloaded and the temp file removed before returning.
+                X.UnloadValidator()
+                System.IO.File.Delete(strPDFFile)
                 Return (DocumentInfo)
 
             End If
@@ -235,7 +236,7 @@ Module SelravioHelper
                         SaveFilePath = ""
                     End If
 
-                    If (Not SaveFilePath.EndsWith("\")) Then SaveFilePath = SaveFilePath & "\"
+                    If (SaveFilePath <> "") And (Not SaveFilePath.EndsWith("\")) Then SaveFilePath = SaveFilePath & "\"
 
                 End If
             End If

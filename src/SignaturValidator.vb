@@ -203,6 +203,7 @@ Public Class SignaturValidator
             ' Replaces the previous document's results only after every signature has been
             ' processed.
             PDFCertificates = tmpPDFCertificatesFinal
+            ReturnValue = True
             SelravioSignatureValidator.logge("Assembling Object ready")
         Else
             CertificateCounter = 0
@@ -252,6 +253,7 @@ Public Class SignaturValidator
                             CertAttributes.OfflineRevoked = ""
                             CertAttributes.OnlineRevoked = ""
                             CertAttributes.OSCPResult = ""
+                            CertAttributes.IsOfflineRevokation = False
                             SelravioSignatureValidator.logge("Subject: " & CertAttributes.SubjectName)
                             If Offline = True Then
                                 SelravioSignatureValidator.logge("Going to do offline check")

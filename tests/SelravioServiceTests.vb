@@ -19,8 +19,11 @@ Public Class SelravioServiceTests
     <Fact>
     Public Sub PDFInfoLoadsTheHandlerAndFindsNoSignatureWithoutLicence()
         Dim answer As CyleRen.SelravioService.PDFSignatures = Nothing
+        Dim tempPDFs As Integer = Directory.GetFiles(Path.GetTempPath(), "*.pdf").Length
         Dim log As String = LoggedWhile(Sub() answer = New CyleRen.SelravioService().PDFInfo(New Byte() {37, 80, 68, 70}, True, True, True))
         Assert.Contains("aloahacerthandler.lib loaded from .NET", log)
+        Assert.Contains("Unloading aloahacerthandler.lib", log)
+        Assert.Equal(tempPDFs, Directory.GetFiles(Path.GetTempPath(), "*.pdf").Length)
         Assert.Equal(0L, answer.SignatureCount)
         Assert.Empty(answer.CertificatesHEX)
     End Sub
