@@ -53,7 +53,6 @@ Public Class SelravioService
     <WebMethod()> _
     Public Function PDFInfo(ByVal PDFContent As Byte(), ByVal OfflineCheck As Boolean, ByVal OnlineCheck As Boolean, ByVal OSCP As Boolean) As PDFSignatures
         Dim X As New SignaturValidator
-        Dim strX As String = ""
         DocumentInfo.SignatureCount = 0
 
         'Now we are trying to save the PDFContent into a temp file
@@ -167,8 +166,7 @@ Module SelravioHelper
         Dim oBinaryWriter As System.IO.FileStream = Nothing
         Try
             oBinaryWriter = IO.File.Open(Name, FileMode.Create, FileAccess.Write)
-            Dim MytestString As Long = Content.Length
-            oBinaryWriter.Write(Content, 0, CInt(MytestString))
+            oBinaryWriter.Write(Content, 0, Content.Length)
             oBinaryWriter.Flush()
 
             Return True
@@ -195,9 +193,8 @@ Module SelravioHelper
             ' CodeBase that resolves to C:\app\bin\lib.dll gives C:\app\bin\tmp\.
             If SaveFilePath = "" Then
                 SaveFilePath = System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase.ToString
-                Dim StringPec As Uri = New Uri(SaveFilePath)
                 ' LocalPath turns the file URI into an ordinary file-system path.
-                SaveFilePath = StringPec.LocalPath 'LocalPath
+                SaveFilePath = New Uri(SaveFilePath).LocalPath
                 Dim fileName As String
 
                 If (Not SaveFilePath.EndsWith("\")) And (Not SaveFilePath.EndsWith("/")) And File.Exists(SaveFilePath) Then

@@ -232,8 +232,6 @@ Public Class SignaturValidator
         Dim tmpCertCount As Long = 0
         Dim j As Long
         Dim HexCertChainString As String = ""
-        Dim HexCertChainStringConvertedOffline As String = ""
-        Dim HexCertChainStringConvertedOnline As String = ""
         If CertChain(0) <> "" Then
             If Err.Number = 0 Then
                 tmpCertCount = UBound(CertChain)
