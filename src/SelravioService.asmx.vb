@@ -52,7 +52,7 @@ Public Class SelravioService
     End Function
     <WebMethod()> _
     Public Function PDFInfo(ByVal PDFContent As Byte(), ByVal OfflineCheck As Boolean, ByVal OnlineCheck As Boolean, ByVal OSCP As Boolean) As PDFSignatures
-        Dim X As New SignaturValidator
+        Dim Validator As New SignaturValidator
         DocumentInfo.SignatureCount = 0
 
         'Now we are trying to save the PDFContent into a temp file
@@ -60,7 +60,7 @@ Public Class SelravioService
         SelravioHelper.TempFileExtension = ".pdf"
         ' Structures are copied on assignment, so this keeps a snapshot with SignatureCount zero
         ' that is returned when the temp file cannot be written or found.
-        Dim JustForTest = DocumentInfo
+        Dim EmptyResult = DocumentInfo
         ' Returns the full path of the written file, or an empty string when no writable folder
         ' was found or the write failed.
         Dim strPDFFile As String = SelravioHelper.SaveToTemp(PDFContent)
@@ -71,20 +71,20 @@ Public Class SelravioService
 
                 ' The flags are passed by position as online, offline, then status query, an order
                 ' different from this method's own parameter list.
-                X.LoadPDFDocument(strPDFFile, OnlineCheck, OfflineCheck, OSCP)
-                DocumentInfo.SignatureCount = X.CertificateCounter
-                DocumentInfo.CertificatesHEX = X.PDFDocumentSignatures
+                Validator.LoadPDFDocument(strPDFFile, OnlineCheck, OfflineCheck, OSCP)
+                DocumentInfo.SignatureCount = Validator.CertificateCounter
+                DocumentInfo.CertificatesHEX = Validator.PDFDocumentSignatures
                 ' On success the validator is unloaded and the temp file removed before returning.
-                X.UnloadValidator()
+                Validator.UnloadValidator()
                 System.IO.File.Delete(strPDFFile)
                 Return (DocumentInfo)
 
             End If
         End If
 
-        X.UnloadValidator()
-        X = Nothing
-        Return (JustForTest)
+        Validator.UnloadValidator()
+        Validator = Nothing
+        Return (EmptyResult)
 
     End Function
     <WebMethod()> _
@@ -93,16 +93,16 @@ Public Class SelravioService
         ' statement.
         On Error Resume Next
         NullByte(0) = 0
-        Dim X As PDFSignatures
-        Dim bla = NullByte
-        Dim bloahs As String = "c:\blabla.signed.pdf"
+        Dim Signatures As PDFSignatures
+        Dim SampleContent = NullByte
+        Dim SampleFilePath As String = "c:\blabla.signed.pdf"
         ' Each assignment overwrites the last, so only the final path is read.
-        bloahs = "c:\3sign.pdf"
-        bloahs = "c:\test.pdf"
-        If SelravioHelper.ReadFile(bloahs, bla) Then
+        SampleFilePath = "c:\3sign.pdf"
+        SampleFilePath = "c:\test.pdf"
+        If SelravioHelper.ReadFile(SampleFilePath, SampleContent) Then
             ' Runs with the offline and status-query checks on and the online check off.
-            X = PDFInfo(bla, True, False, True)
-            Return (X)
+            Signatures = PDFInfo(SampleContent, True, False, True)
+            Return (Signatures)
         Else
             ' For a structure return type this yields a default value with SignatureCount zero and
             ' no certificates.
@@ -163,18 +163,18 @@ Module SelravioHelper
     ''' Finally either way.
     ''' </summary>
     Public Function SaveFile(ByVal Name As String, ByVal Content As Byte()) As Boolean
-        Dim oBinaryWriter As System.IO.FileStream = Nothing
+        Dim oWriteStream As System.IO.FileStream = Nothing
         Try
-            oBinaryWriter = IO.File.Open(Name, FileMode.Create, FileAccess.Write)
-            oBinaryWriter.Write(Content, 0, Content.Length)
-            oBinaryWriter.Flush()
+            oWriteStream = IO.File.Open(Name, FileMode.Create, FileAccess.Write)
+            oWriteStream.Write(Content, 0, Content.Length)
+            oWriteStream.Flush()
 
             Return True
         Catch ex As Exception
             Console.WriteLine("Exception: " + ex.ToString())
             Return False
         Finally
-            If oBinaryWriter IsNot Nothing Then oBinaryWriter.Close()
+            If oWriteStream IsNot Nothing Then oWriteStream.Close()
 
         End Try
     End Function
@@ -285,7 +285,7 @@ Module SelravioHelper
 
         Dim nextByte As Integer = 0
         Dim Index As Long = 0
-        Dim AreThereErrors As Boolean = False
+        Dim FileWasRead As Boolean = False
         Dim MyNullbyte As Byte() = New Byte(0) {}
 
         MyNullbyte(0) = 0
@@ -293,26 +293,26 @@ Module SelravioHelper
 
         If IO.File.Exists(FilePathToRead) Then
             Try
-                Dim oBinaryReader As System.IO.FileStream = IO.File.OpenRead(FilePathToRead)
+                Dim oReadStream As System.IO.FileStream = IO.File.OpenRead(FilePathToRead)
                 ' The bound given is the upper index, so Length - 1 gives exactly Length elements:
                 ' a 3-byte file yields 3 bytes, and an empty file an empty array.
-                Dim buffer As Byte() = New Byte(CInt(oBinaryReader.Length) - 1) {}
+                Dim buffer As Byte() = New Byte(CInt(oReadStream.Length) - 1) {}
                 ' Reads one byte at a time until ReadByte reports end of stream with -1.
                 While (nextByte <> -1)
-                    nextByte = oBinaryReader.ReadByte()
+                    nextByte = oReadStream.ReadByte()
                     If nextByte <> -1 Then buffer(CInt(Index)) = CByte(nextByte)
                     Index = Index + 1
                 End While
                 FileBytes = buffer
-                oBinaryReader.Close()
-                AreThereErrors = True
+                oReadStream.Close()
+                FileWasRead = True
             Catch ex As IO.IOException
-                AreThereErrors = False
+                FileWasRead = False
             End Try
 
         Else
         End If
-        Return AreThereErrors
+        Return FileWasRead
     End Function
     Public Structure Certificates
         Public Chain As String()
