@@ -198,7 +198,7 @@ Public Class SignaturValidator
                 tmpPDFCertificatesFinal(i).Chain = tmpPDFCertificates(i).Chain
                 ' FillCertProperties takes Offline before Online, and this call passes them in
                 ' that order.
-                tmpPDFCertificatesFinal(i).CertAttributes = FillCertProperties(i, tmpPDFCertificatesFinal(i).Chain, (Offline), (Online), (OSCP))
+                tmpPDFCertificatesFinal(i).CertAttributes = FillCertProperties(i, tmpPDFCertificatesFinal(i).Chain, Offline, Online, OSCP)
             Next
             ' Replaces the previous document's results only after every signature has been
             ' processed.
@@ -243,11 +243,11 @@ Public Class SignaturValidator
                             ' come after it and are stored as the attributes of this same
                             ' certificate.
                             CertAttributes.Serialnumber = SelravioSignatureValidator.ReturnCertificateAttributes(HexCertChainString)
-                            CertAttributes.SubjectName = (SelravioSignatureValidator.SubjectName)
-                            CertAttributes.IssuerName = (SelravioSignatureValidator.IssuerName)
-                            CertAttributes.Thumbprint = (SelravioSignatureValidator.Thumbprint)
-                            CertAttributes.ValidFromDate = (SelravioSignatureValidator.ValidFromDate)
-                            CertAttributes.ValidToDate = (SelravioSignatureValidator.ValidToDate)
+                            CertAttributes.SubjectName = SelravioSignatureValidator.SubjectName
+                            CertAttributes.IssuerName = SelravioSignatureValidator.IssuerName
+                            CertAttributes.Thumbprint = SelravioSignatureValidator.Thumbprint
+                            CertAttributes.ValidFromDate = SelravioSignatureValidator.ValidFromDate
+                            CertAttributes.ValidToDate = SelravioSignatureValidator.ValidToDate
                             CertAttributes.OfflineRevoked = ""
                             CertAttributes.OnlineRevoked = ""
                             CertAttributes.OSCPResult = ""
@@ -259,10 +259,10 @@ Public Class SignaturValidator
                                 ' CheckCRL with False runs the offline list check and with True
                                 ' the online one; both use the same CheckResult and
                                 ' IsOfflineRevokation properties for their details.
-                                CertAttributes.OfflineRevoked = (SelravioSignatureValidator.CheckCRL(HexCertChainString, (False)))
+                                CertAttributes.OfflineRevoked = SelravioSignatureValidator.CheckCRL(HexCertChainString, False)
                                 If Err.Number = 0 Then
-                                    CertAttributes.OfflineCheckResult = (SelravioSignatureValidator.CheckResult)
-                                    CertAttributes.IsOfflineRevokation = (SelravioSignatureValidator.IsOfflineRevokation)
+                                    CertAttributes.OfflineCheckResult = SelravioSignatureValidator.CheckResult
+                                    CertAttributes.IsOfflineRevokation = SelravioSignatureValidator.IsOfflineRevokation
                                 End If
                                 ' Any error from the check or from reading its results marks the
                                 ' revocation state "unknown" and clears the result text.
@@ -279,13 +279,13 @@ Public Class SignaturValidator
                             If Online = True Then
                                 SelravioSignatureValidator.logge("Going to do online check")
                                 Err.Clear()
-                                CertAttributes.OnlineRevoked = (SelravioSignatureValidator.CheckCRL(HexCertChainString, (True)))
+                                CertAttributes.OnlineRevoked = SelravioSignatureValidator.CheckCRL(HexCertChainString, True)
                                 If Err.Number = 0 Then
-                                    CertAttributes.OnlineCheckResult = (SelravioSignatureValidator.CheckResult)
+                                    CertAttributes.OnlineCheckResult = SelravioSignatureValidator.CheckResult
                                     ' A True value from the offline check is kept; the online
                                     ' check can only turn the flag on, never back off.
                                     If CertAttributes.IsOfflineRevokation = False Then
-                                        CertAttributes.IsOfflineRevokation = (SelravioSignatureValidator.IsOfflineRevokation)
+                                        CertAttributes.IsOfflineRevokation = SelravioSignatureValidator.IsOfflineRevokation
                                     End If
                                 End If
                                 If Err.Number <> 0 Then
@@ -301,9 +301,9 @@ Public Class SignaturValidator
                             If OSCP = True Then
                                 SelravioSignatureValidator.logge("Going to do OSCP check")
                                 Err.Clear()
-                                CertAttributes.OSCPResult = (SelravioSignatureValidator.CheckOSCP(HexCertChainString))
+                                CertAttributes.OSCPResult = SelravioSignatureValidator.CheckOSCP(HexCertChainString)
                                 If Err.Number = 0 Then
-                                    CertAttributes.OSCPResonseCert = (SelravioSignatureValidator.OSCPResonseCert)
+                                    CertAttributes.OSCPResonseCert = SelravioSignatureValidator.OSCPResonseCert
                                 End If
                                 If Err.Number <> 0 Then
                                     SelravioSignatureValidator.logge("OSCP check failed: " & Err.Description)
